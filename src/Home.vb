@@ -254,6 +254,7 @@ Public Class frmMain
     End Sub
 
     Private Sub clsWeb_DownloadFileCompleted(sender As Object, e As AsyncCompletedEventArgs) Handles mclsWeb.DownloadFileCompleted
+        Dim bOk As Boolean = False
         lblStatus.Text = ""
         prgStatus.Value = 0
         staMain.Visible = False
@@ -279,6 +280,7 @@ Public Class frmMain
                     Do
                         Try
                             File.Move(mstrParz, mstrFile)
+                            bOk = True
                             Exit Do
                         Catch ex As Exception
                             If nAttesa > 3 Then
@@ -293,7 +295,7 @@ Public Class frmMain
                 End If
             End If
         End If
-        If File.Exists(mstrFile) Then
+        If bOk Then
             RunProcess(mstrFile)
         Else
             CloseMe()

@@ -7,7 +7,7 @@ Public Class frmMain
 
     Private Const K_PARTIAL As String = ".partial"
 
-    Private K_CRLF As String = Chr(13) & Chr(10)
+    Private K_CRLF As String = vbCrLf
 
     Private mobjDati As New clsDati
     Private mlngTotByte As Long = 0

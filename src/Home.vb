@@ -117,7 +117,7 @@ Public Class frmMain
     End Function
 
     Public Function IniGet(vstrFile As String, vstrSezione As String, vstrItem As String, Optional vstrDefault As String = "") As String
-        Dim sTmp, sDef, sFile, sPath As String
+        Dim sTmp, sFile As String
         Dim nChars As Integer
 
         sFile = vstrFile
@@ -126,23 +126,18 @@ Public Class frmMain
         End If
         sTmp = New String(" "c, 16384)
         If Path.GetDirectoryName(sFile) = "" Then
-            sDef = ""
-            nChars = GetPrivateProfileString(vstrSezione, vstrItem, sDef, sTmp, sTmp.Length, Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Valvano\" & sFile)
+            nChars = GetPrivateProfileString(vstrSezione, vstrItem, "", sTmp, sTmp.Length, Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Valvano\" & sFile)
             If nChars = 0 Then
-                sPath = ""
-                nChars = GetPrivateProfileString(vstrSezione, vstrItem, sPath, sTmp, sTmp.Length, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Valvano\" & sFile)
+                nChars = GetPrivateProfileString(vstrSezione, vstrItem, "", sTmp, sTmp.Length, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Valvano\" & sFile)
                 If nChars = 0 Then
-                    sDef = ""
-                    nChars = GetPrivateProfileString(vstrSezione, vstrItem, sDef, sTmp, sTmp.Length, GetCommonProgramFilesX86Folder() & "\Valvano\" & sFile)
+                    nChars = GetPrivateProfileString(vstrSezione, vstrItem, "", sTmp, sTmp.Length, GetCommonProgramFilesX86Folder() & "\Valvano\" & sFile)
                     If nChars = 0 Then
-                        sPath = ""
-                        nChars = GetPrivateProfileString(vstrSezione, vstrItem, sPath, sTmp, sTmp.Length, sFile)
+                        nChars = GetPrivateProfileString(vstrSezione, vstrItem, "", sTmp, sTmp.Length, sFile)
                     End If
                 End If
             End If
         Else
-            sDef = ""
-            nChars = GetPrivateProfileString(vstrSezione, vstrItem, sDef, sTmp, sTmp.Length, sFile)
+            nChars = GetPrivateProfileString(vstrSezione, vstrItem, "", sTmp, sTmp.Length, sFile)
         End If
         If nChars = 0 Then
             sTmp = vstrDefault

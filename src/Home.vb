@@ -168,23 +168,23 @@ Public Class frmMain
 
         If mobjDati.ECCmdFile.Length > 0 Then
             mobjDati.Success = True
-            Dim bAbilita As Boolean = False
+            Dim bEcCmdInst As Boolean = False
             Dim sFile As String = Environment.GetFolderPath(Environment.SpecialFolder.System) & "\EcCmd.dll"
             If File.Exists(sFile) Then
-                Dim sVer As FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(sFile)
+                Dim objFvi As FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(sFile)
                 Dim oVer As Version = New System.Version(mobjDati.ECCmdMaj, mobjDati.ECCmdMin, mobjDati.ECCmdBld, mobjDati.ECCmdRev)
-                Dim oEcCmdInst As Version = New System.Version(sVer.FileMajorPart, sVer.FileMinorPart, sVer.FileBuildPart, sVer.FilePrivatePart)
-                bAbilita = oEcCmdInst >= oVer
+                Dim oEcCmdInst As Version = New System.Version(objFvi.FileMajorPart, objFvi.FileMinorPart, objFvi.FileBuildPart, objFvi.FilePrivatePart)
+                bEcCmdInst = oEcCmdInst >= oVer
             End If
             Dim bHaspInst As Boolean = False
             Dim sHaspVFile As String = GetCommonProgramFilesX86Folder() & "\Aladdin Shared\HASP\haspvlib_93180.dll"
             If File.Exists(sHaspVFile) Then
-                Dim sVer As FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(sHaspVFile)
+                Dim objFvi As FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(sHaspVFile)
                 Dim oVer As Version = New System.Version(mobjDati.HaspVMaj, mobjDati.HaspVMin, mobjDati.HaspVBld, mobjDati.HaspVRev)
-                Dim oHaspVInst As Version = New System.Version(sVer.FileMajorPart, sVer.FileMinorPart, sVer.FileBuildPart, sVer.FilePrivatePart)
+                Dim oHaspVInst As Version = New System.Version(objFvi.FileMajorPart, objFvi.FileMinorPart, objFvi.FileBuildPart, objFvi.FilePrivatePart)
                 bHaspInst = oHaspVInst >= oVer
             End If
-            If bAbilita Then
+            If bEcCmdInst Then
                 If bHaspInst Then
                     mobjDati.Updated = True
                 End If

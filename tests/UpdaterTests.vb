@@ -1,7 +1,7 @@
 ' Runs EcUtlHasp as its users do (mono, MONO_IOMAP=all, on the X display), each case in a
 ' folder of its own, against the stand-ins of stubs/. The System folder's EcCmd.dll is one
 ' file for all cases: it is put back as it was after each.
-Public Class JobTests
+Public Class UpdaterTests
     Implements IDisposable
 
     Private Const SYSTEM_ECCMD As String = "/EcCmd.dll"
